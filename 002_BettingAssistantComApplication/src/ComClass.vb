@@ -62,28 +62,36 @@ Partial Public Class ComClass
             Init()
             ' The channel is re-created only when the address or port actually changes.
             If Not (ip = serverIP) Or Not (port = serverPort) Then
+                removeCallBacks()
                 serverIP = ip
                 serverPort = port
                 ' The old channel is removed first because a second channel with the same name
                 ' cannot be registered alongside it.
                 ChannelServices.UnregisterChannel(tcpChannel)
-                ' The local callback channel listens on the first free port from 1 to 50 above the
-                ' server port; for example, 8000 tries 8001 to 8050. If every port fails, the loop
-                ' ends with no channel registered and no error.
-                For idx As Integer = Val(port) + 1 To Val(port) + 50
-                    Try
-                        tcpChannel = New TcpChannel(idx)
-                        ChannelServices.RegisterChannel(tcpChannel, False)
-                        Exit For
-                    Catch ex As Exception
-                    End Try
-                Next
+                registerTcpChannel()
 
                 server = DirectCast(Activator.GetObject( _
                     GetType(IRemoteLib.IRemoteLib), "tcp://" & serverIP & ":" & port & "/BettingAssistant"), IRemoteLib.IRemoteLib)
+                ' Init hands the callbacks to the new server.
+                initialised = False
+                Init()
             End If
         Catch ex As Exception
         End Try
+    End Sub
+
+    Private Sub registerTcpChannel()
+        ' The local callback channel listens on the first free port from 1 to 50 above the
+        ' server port; for example, 8000 tries 8001 to 8050. If every port fails, the loop
+        ' ends with no channel registered and no error.
+        For idx As Integer = Val(serverPort) + 1 To Val(serverPort) + 50
+            Try
+                tcpChannel = New TcpChannel(idx)
+                ChannelServices.RegisterChannel(tcpChannel, False)
+                Exit For
+            Catch ex As Exception
+            End Try
+        Next
     End Sub
 
     Public Function getUserName() As String
