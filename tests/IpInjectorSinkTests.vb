@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Job 23: a server channel named in a remoting configuration records each caller's IP address.
 ''' </summary>
+<Collection("stand-in")>
 Public Class IpInjectorSinkTests
 
     Public Class IpReader
