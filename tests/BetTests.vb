@@ -92,6 +92,13 @@ Public Class BetTests
     End Sub
 
     <Fact>
+    Public Sub UpdateBetWhenTheServerIsGone()
+        Dim ba As ComClass = client(16)
+        ba.setIPAddress("127.0.0.1", "8500")
+        Assert.Equal("UNKNOWN ERROR", ba.updateBet("1", 3, 2, 4, 2).resultCode)
+    End Sub
+
+    <Fact>
     Public Sub GetBalanceCountsTheOpenBets()
         Dim ba As ComClass = client(150, 1001)
         Dim before As Object = ba.getBalance(1)

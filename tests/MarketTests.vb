@@ -47,6 +47,22 @@ Public Class MarketTests
         Assert.Equal(21, ba.getDaysSinceLastRun("Quiet Storm"))
     End Sub
 
+    ' The market's second runner is a non-runner.
+    <Fact>
+    Public Sub GetPricesWithAndWithoutNonRunners()
+        Dim ba As ComClass = client(8, 1001)
+        Dim prices() As Object = ba.getPrices()
+        Assert.Equal(3, prices.Length)
+        Assert.Equal("Quiet Storm", prices(1).selection)
+        Assert.Equal(4.7, prices(1).backOdds1)
+        Assert.Equal(4.9, prices(1).layOdds1)
+        Assert.Equal("Northern Lad", prices(2).selection)
+        ba.includeNonRunners = True
+        prices = ba.getPrices()
+        Assert.Equal(4, prices.Length)
+        Assert.True(prices(1).nonRunner)
+    End Sub
+
     <Fact>
     Public Sub RefreshRateSetsThePaceOfPricesUpdated()
         Dim ba As ComClass = client(16, 1001)
@@ -98,6 +114,8 @@ Public Class MarketTests
         Dim best As Object = depth(0).prices(0)
         Assert.Equal(3.2, best.odds)
         Assert.Equal(250, best.backAmountAvailable)
+        Assert.Equal(150, best.totalBSPBackAmountAvailable)
+        Assert.Equal(75, best.totalBSPLayAmountAvailable)
         Dim arrived() As Object = Nothing
         AddHandler ba.getMarketDepthComplete, Sub(marketDepth, resultCode) arrived = marketDepth
         Assert.Null(ba.getMarketDepth(False))

@@ -239,36 +239,36 @@ Partial Public Class ComClass
                     If strCols(20) = "0" Or (strCols(20) = "1" And inclNonRunners = True) Then
                         intCounter += 1
                         ReDim Preserve prices(intCounter)
-                        prices(idx) = New Price
-                        prices(idx).selection = strCols(0)
+                        prices(intCounter) = New Price
+                        prices(intCounter).selection = strCols(0)
                         ' Back levels arrive in the order 3, 2, 1 and lay levels in the order 1,
                         ' 2, 3.
-                        prices(idx).backOdds3 = getVal(strCols(1))
-                        prices(idx).backMoney3 = getVal(strCols(2))
-                        prices(idx).backOdds2 = getVal(strCols(3))
-                        prices(idx).backMoney2 = getVal(strCols(4))
-                        prices(idx).backOdds1 = getVal(strCols(5))
-                        prices(idx).backMoney1 = getVal(strCols(6))
-                        prices(idx).layOdds1 = getVal(strCols(7))
-                        prices(idx).layMoney1 = getVal(strCols(8))
-                        prices(idx).layOdds2 = getVal(strCols(9))
-                        prices(idx).layMoney2 = getVal(strCols(10))
-                        prices(idx).layOdds3 = getVal(strCols(11))
-                        prices(idx).layMoney3 = getVal(strCols(12))
-                        prices(idx).liability = getVal(strCols(13))
-                        prices(idx).reductionFactor = getVal(strCols(14))
-                        prices(idx).lastMatched = getVal(strCols(15))
-                        prices(idx).totalMatched = getVal(strCols(16))
+                        prices(intCounter).backOdds3 = getVal(strCols(1))
+                        prices(intCounter).backMoney3 = getVal(strCols(2))
+                        prices(intCounter).backOdds2 = getVal(strCols(3))
+                        prices(intCounter).backMoney2 = getVal(strCols(4))
+                        prices(intCounter).backOdds1 = getVal(strCols(5))
+                        prices(intCounter).backMoney1 = getVal(strCols(6))
+                        prices(intCounter).layOdds1 = getVal(strCols(7))
+                        prices(intCounter).layMoney1 = getVal(strCols(8))
+                        prices(intCounter).layOdds2 = getVal(strCols(9))
+                        prices(intCounter).layMoney2 = getVal(strCols(10))
+                        prices(intCounter).layOdds3 = getVal(strCols(11))
+                        prices(intCounter).layMoney3 = getVal(strCols(12))
+                        prices(intCounter).liability = getVal(strCols(13))
+                        prices(intCounter).reductionFactor = getVal(strCols(14))
+                        prices(intCounter).lastMatched = getVal(strCols(15))
+                        prices(intCounter).totalMatched = getVal(strCols(16))
                         ' Any text other than exactly "False" counts as True for these three
                         ' flags.
-                        If strCols(17) = "False" Then prices(idx).inPlay = False Else prices(idx).inPlay = True
-                        If strCols(18) = "False" Then prices(idx).suspended = False Else prices(idx).suspended = True
-                        If strCols(19) = "False" Then prices(idx).closed = False Else prices(idx).closed = True
-                        prices(idx).timeOfWithdrawal = strCols(21)
-                        If strCols(20) = "0" Then prices(idx).nonRunner = False Else prices(idx).nonRunner = True
-                        prices(idx).marketId = strCols(22)
-                        prices(idx).numberOfWinners = getVal(strCols(23))
-                        prices(idx).inPlayDelay = getVal(strCols(24))
+                        If strCols(17) = "False" Then prices(intCounter).inPlay = False Else prices(intCounter).inPlay = True
+                        If strCols(18) = "False" Then prices(intCounter).suspended = False Else prices(intCounter).suspended = True
+                        If strCols(19) = "False" Then prices(intCounter).closed = False Else prices(intCounter).closed = True
+                        prices(intCounter).timeOfWithdrawal = strCols(21)
+                        If strCols(20) = "0" Then prices(intCounter).nonRunner = False Else prices(intCounter).nonRunner = True
+                        prices(intCounter).marketId = strCols(22)
+                        prices(intCounter).numberOfWinners = getVal(strCols(23))
+                        prices(intCounter).inPlayDelay = getVal(strCols(24))
                     End If
                 Next
                 Return prices
@@ -446,7 +446,7 @@ Partial Public Class ComClass
             Return result
         Catch ex As Exception
             Dim result As Object = New UpdateBetResult
-            result.returnCode = "UNKNOWN ERROR"
+            result.resultCode = "UNKNOWN ERROR"
             Return result
         End Try
     End Function
@@ -573,7 +573,7 @@ Partial Public Class ComClass
                         marketDeps(marketDepsCount).prices(pricesCount).totalBSPBackAmountAvailable = getVal(prices(x + 3))
                     End If
                     If prices.Length > x + 4 Then
-                        marketDeps(marketDepsCount).prices(pricesCount).totalBSPBackAmountAvailable = getVal(prices(x + 4))
+                        marketDeps(marketDepsCount).prices(pricesCount).totalBSPLayAmountAvailable = getVal(prices(x + 4))
                     End If
                 Next
             Next
