@@ -70,9 +70,7 @@ Partial Public Class ComClass
                 ChannelServices.UnregisterChannel(tcpChannel)
                 registerTcpChannel()
 
-                server = DirectCast(Activator.GetObject( _
-                    GetType(IRemoteLib.IRemoteLib), "tcp://" & serverIP & ":" & port & "/BettingAssistant"), IRemoteLib.IRemoteLib)
-                ' Init hands the callbacks to the new server.
+                ' Init makes the proxy for the new server and hands the callbacks to it.
                 initialised = False
                 Init()
             End If
