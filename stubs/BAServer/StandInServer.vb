@@ -6,6 +6,7 @@
 '   runner|market id|selection id|name|back odds/money 3, 2, 1|lay odds/money 1, 2, 3|last matched|
 '          total matched|non-runner (0/1)|withdrawal time|reduction factor|form|saddle cloth|
 '          days since last run|actual BSP|near SP|far SP|BSP back|BSP lay|traded odds|amount|...
+' Lines of any other kind, such as a comment beginning with "#", are not read.
 Public Class StandInServer
     Inherits MarshalByRefObject
     Implements IRemoteLib.IRemoteLib
