@@ -20,6 +20,7 @@ Public Class IpInjectorSinkTests
             "<provider type=""BettingAssistantCom.IpInjectorSinkProvider, BettingAssistantComApplication"" />" & _
             "<formatter ref=""binary"" /></serverProviders></channel></channels></application></system.runtime.remoting></configuration>")
         RemotingConfiguration.Configure(config, False)
+        File.Delete(config)
         RemotingServices.Marshal(New IpReader, "ipReader")
         Dim reader As IpReader = Activator.GetObject(GetType(IpReader), "tcp://127.0.0.1:8400/ipReader")
         Assert.Equal("127.0.0.1", reader.callerAddress())
