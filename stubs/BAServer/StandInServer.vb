@@ -119,8 +119,9 @@ Public Class StandInServer
     Private Function marketDepth(ByVal tabIndex As Integer) As String
         Dim market() As String = tab(tabIndex).market
         If market Is Nothing Then Return ""
-        Dim result As String = "ACTIVE;" & market(1) & ";~" & runners(tabIndex).Count
-        For Each r As String() In runners(tabIndex)
+        Dim marketRunners As List(Of String()) = runners(tabIndex)
+        Dim result As String = "ACTIVE;" & market(1) & ";~" & marketRunners.Count
+        For Each r As String() In marketRunners
             Dim levels As New List(Of String)
             For Each x As Integer In New Integer() {8, 6, 4, 10, 12, 14}
                 If Val(r(x)) > 0 Then levels.Add(r(x) & "~" & If(x < 10, r(x + 1) & "~0", "0~" & r(x + 1)) & "~" & r(27) & "~" & r(28))
