@@ -1,6 +1,6 @@
 Public Class BfEvent
 
-    Public Sub New(ByVal eventValue As String, ByVal eventIdValue As Integer, ByVal startTimeValue As DateTime, ByVal exchangeId As Integer, ByVal marketType As String, ByVal turnInPlay_ As String)
+    Public Sub New(ByVal eventValue As String, ByVal eventIdValue As Integer, ByVal startTimeValue As DateTime, ByVal exchangeId As Integer, ByVal marketType As String, ByVal turnInPlayValue As String)
         _event = eventValue
         _eventId = eventIdValue
         ' Only the exact string "M" sets isMarket; any other value, including lowercase "m" or
@@ -12,7 +12,7 @@ Public Class BfEvent
         End If
         _startTime = startTimeValue
         _exchangeId = exchangeId
-        turnInPlay = turnInPlay_
+        turnInPlay = turnInPlayValue
     End Sub
 
     ''' <summary>

@@ -18,7 +18,7 @@ Partial Public Class ComClass
     ''' ref is a String here, while the listener supplies a Long; it is converted when raised.
     ''' </summary>
     Public Event betPlaced(ByVal ref As String, ByVal selecId As Integer, ByVal avgPriceMatched As Double, ByVal sizeMatched As Double, ByVal resultCode As String, ByVal token As String)
-    Public Event getMarketDepthComplete(ByVal marfketDepth As Object, ByVal resultCode As String)
+    Public Event getMarketDepthComplete(ByVal marketDepth As Object, ByVal resultCode As String)
     Public Event getAllTradedVolumeComplete(ByVal tradedVolume As Object, ByVal resultCode As String)
     Private inclNonRunners As Boolean = False
     Private decimalSeparator As String
@@ -413,7 +413,7 @@ Partial Public Class ComClass
             detail.betCategoryType = strArr(4)
             ' matchedDate stays unset when the bet has no matched date.
             If strArr(5) <> "" Then detail.matchedDate = strArr(5)
-            detail.MatchedSize = getVal(strArr(6))
+            detail.matchedSize = getVal(strArr(6))
             detail.price = getVal(strArr(7))
             detail.remainingSize = getVal(strArr(8))
             detail.requestedSize = getVal(strArr(9))

@@ -18,7 +18,7 @@ Class IpInjectorSinkProvider
     ''' Remoting configuration constructs providers through this signature. Both arguments are
     ''' ignored.
     ''' </summary>
-    Public Sub New(ByVal properties As System.Collections.IDictionary, ByVal ByValproviderdata As System.Collections.ICollection)
+    Public Sub New(ByVal properties As System.Collections.IDictionary, ByVal providerData As System.Collections.ICollection)
 
     End Sub
 
