@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 9 to 15: placing, listing, cancelling and changing the tab's bets, and the balance.
+''' Placing, listing, cancelling and changing the tab's bets, and the balance.
 ''' Silver Comet (501) is offered to back at 3.2 and to lay at 3.3.
 ''' </summary>
 <Collection("stand-in")>

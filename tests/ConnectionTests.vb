@@ -1,6 +1,5 @@
 ''' <summary>
-''' Jobs 1, 2 and 22: connecting to the server, moving to another one, events for each tab; and the
-''' rules they rest on.
+''' Connecting to the server, moving to another one, events for each tab; and the rules they rest on.
 ''' </summary>
 <Collection("stand-in")>
 Public Class ConnectionTests

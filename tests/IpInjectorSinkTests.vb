@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 23: a server channel named in a remoting configuration records each caller's IP address.
+''' A server channel named in a remoting configuration records each caller's IP address.
 ''' </summary>
 <Collection("stand-in")>
 Public Class IpInjectorSinkTests

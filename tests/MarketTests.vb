@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 3 to 8 and 16 to 21: the account, the event tree, the tab's market, its prices, form,
-''' traded volume, market depth and quick pick list.
+''' The account, the event tree, the tab's market, its prices, form, traded volume, market depth
+''' and quick pick list.
 ''' </summary>
 <Collection("stand-in")>
 Public Class MarketTests

@@ -11,8 +11,7 @@ Partial Public Class ComClass
             decimalSeparator = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
             tcpChannel = ChannelServices.GetChannel("tcp")
             If tcpChannel Is Nothing Then registerTcpChannel()
-            server = DirectCast(Activator.GetObject( _
-                GetType(IRemoteLib.IRemoteLib), "tcp://" & serverIP & ":" & serverPort & "/BettingAssistant"), IRemoteLib.IRemoteLib)
+            server = Activator.GetObject(GetType(IRemoteLib.IRemoteLib), "tcp://" & serverIP & ":" & serverPort & "/BettingAssistant")
             server.betPlacedCallBack = AddressOf ListenerObject.betPlacedCallBack
             server.pricesUpdatedCallBack = AddressOf ListenerObject.pricesUpdatedCallBack
             server.getMarketDepthCompleteCallBack = AddressOf ListenerObject.getMarketDepthCompleteCallBack
