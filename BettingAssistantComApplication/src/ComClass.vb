@@ -535,7 +535,7 @@ Partial Public Class ComClass
             ' selections start at index 1.
             For idx As Integer = 1 To selections.Length - 1
                 marketDepsCount += 1
-                'REDIM PARRY BY 1 TO ADD A NEW ROW.
+                'REDIM ARRAY BY 1 TO ADD A NEW ROW.
                 ReDim Preserve marketDeps(marketDepsCount)
                 marketDeps(marketDepsCount) = New MarketDepthSelection
                 selectionDetail = selections(idx).Split("|")
@@ -592,7 +592,7 @@ Partial Public Class ComClass
             For idx As Integer = 0 To selections.Length - 1
                 If selections(idx) <> "" Then
                     tVolCount += 1
-                    'REDIM PARRY BY 1 TO ADD A NEW ROW.
+                    'REDIM ARRAY BY 1 TO ADD A NEW ROW.
                     ReDim Preserve tradedVolumes(tVolCount)
                     tradedVolumes(tVolCount) = New TradedVolumeSelection
                     ' The first "|" part holds the selection id and BSP totals in "~" fields 0, 2,
