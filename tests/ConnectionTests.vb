@@ -34,7 +34,8 @@ Public Class ConnectionTests
         Dim ba As ComClass = client(5, 1001)
         Dim bets As Integer = 0
         AddHandler ba.betPlaced, Sub(ref, selecId, avgPriceMatched, sizeMatched, resultCode, token) bets += 1
-        ba.setIPAddress("localhost", "8000")
+        ' "08000" names the same server in another form, so setIPAddress moves to it without a name lookup.
+        ba.setIPAddress("127.0.0.1", "08000")
         ba.placeBet(501, "B", 3, 2)
         Assert.True(waitFor(Function() bets = 1))
         Thread.Sleep(300)
